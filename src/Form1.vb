@@ -83,7 +83,7 @@ Public Class Form1
             sender.UpdateStatus(sender.lblStatus, "Connecting to server...")
             sender.ProgressMov(sender.ProgressBar1, 1, 2)
             sender.UpdateStatus(sender.lblStatus, "Downloading Update...")
-            web.DownloadFile("http://updates.example/TASERVER/Traffic%20Accumulator.exe", localFile)
+            web.DownloadFile(My.Settings.UpdateURL, localFile)
             sender.UpdateStatus(sender.lblStatus, "Update Downloaded")
             sender.ProgressMov(sender.ProgressBar1, 2, 2)
             Return True
