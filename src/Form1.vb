@@ -4,7 +4,7 @@ Public Class Form1
     Private thr_Upd As System.Threading.Thread
     Private justFinished As Boolean = False
     Private Sub Form1_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
-        If thr_Upd.ThreadState = Threading.ThreadState.Running Then
+        If thr_Upd.IsAlive Then
             If Not justFinished Then
                 If MessageBox.Show("Cancel the running update...?", "Update Cancel", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.No Then
                     e.Cancel = True
@@ -18,9 +18,9 @@ Public Class Form1
                     ElseIf Not datCurrTA.Exists And datOldTA.Exists Then
                         datOldTA.MoveTo(Application.StartupPath & "\Traffic Accumulator.exe")
                     End If
+                    Application.ExitThread()
+                    Environment.Exit(Environment.ExitCode)
                 End If
-                Application.ExitThread()
-                Environment.Exit(Environment.ExitCode)
             End If
         End If
     End Sub
@@ -56,6 +56,7 @@ Public Class Form1
             End If
         Else
             MessageBox.Show("Application seems to be corrupted." & vbNewLine & "Please reinstall", "File not found", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            justFinished = True
             Application.Exit()
         End If
     End Sub
