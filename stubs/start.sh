@@ -17,5 +17,6 @@ trap "kill $!" EXIT
 sed -i 's#http://updates.example/#http://127.0.0.1:8765/#' "$run/install/projAutoUpdater.exe.config"
 cd "$run/install"
 export MONO_IOMAP=all
-if [ -n "$DISPLAY" ]; then mono projAutoUpdater.exe; else xvfb-run -a mono projAutoUpdater.exe; fi
-echo "updater exited $?; install folder $run/install:"; ls "$run/install"
+[ -n "$DISPLAY" ] && display= || display="xvfb-run -a"
+$display mono projAutoUpdater.exe && rc=0 || rc=$?
+echo "updater exited $rc; install folder $run/install:"; ls "$run/install"

@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports Xunit
-
 ' Each job runs the built updater as a user does: its own process under Mono, in a temporary install
 ' folder, with the update address pointed at 127.0.0.1, answered through the X windows of its boxes.
 Public Class UpdaterJobs
