@@ -57,7 +57,7 @@ Public Class Form1
         Else
             MessageBox.Show("Application seems to be corrupted." & vbNewLine & "Please reinstall", "File not found", MessageBoxButtons.OK, MessageBoxIcon.Error)
             justFinished = True
-            Application.Exit()
+            Me.Invoke(New MethodInvoker(AddressOf Application.Exit))
         End If
     End Sub
     Friend Delegate Sub ProgressMove_DL(ByVal vProgBar As ProgressBar, ByVal moveValue As Integer, ByVal maxValue As Integer)
