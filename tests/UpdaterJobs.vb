@@ -38,10 +38,10 @@ Public Class UpdaterJobs
         End Using
     End Function
 
-    ' Waits for a window, button or label, found by its text.
+    ' Waits for a shown window, button or label, found by its text.
     Private Shared Function Seen(text As String) As String
         For i = 1 To 60
-            Dim found = Run("xdotool", $"search --name ""^{text}$""")
+            Dim found = Run("xdotool", $"search --onlyvisible --name ""^{text}$""")
             If found <> "" Then Return found.Split()(0)
             Threading.Thread.Sleep(500)
         Next
