@@ -61,9 +61,9 @@ Public Class Form1
         End If
     End Sub
     Friend Delegate Sub ProgressMove_DL(ByVal vProgBar As ProgressBar, ByVal moveValue As Integer, ByVal maxValue As Integer)
-    Friend Sub ProgressMov(ByVal vProgBar As ProgressBar, ByVal moveValue As Integer, ByVal maxValue As Integer)
+    Friend Sub ProgressMove(ByVal vProgBar As ProgressBar, ByVal moveValue As Integer, ByVal maxValue As Integer)
         If vProgBar.InvokeRequired Then
-            Dim thrDeleg As New ProgressMove_DL(AddressOf ProgressMov)
+            Dim thrDeleg As New ProgressMove_DL(AddressOf ProgressMove)
             vProgBar.Invoke(thrDeleg, New Object() {vProgBar, moveValue, maxValue})
         Else
             vProgBar.Value = moveValue : vProgBar.Maximum = maxValue
@@ -82,18 +82,18 @@ Public Class Form1
         Try
             Dim web As New WebClient
             sender.UpdateStatus(sender.lblStatus, "Connecting to server...")
-            sender.ProgressMov(sender.ProgressBar1, 1, 2)
+            sender.ProgressMove(sender.ProgressBar1, 1, 2)
             sender.UpdateStatus(sender.lblStatus, "Downloading Update...")
             web.DownloadFile(My.Settings.UpdateURL, localFile)
             sender.UpdateStatus(sender.lblStatus, "Update Downloaded")
-            sender.ProgressMov(sender.ProgressBar1, 2, 2)
+            sender.ProgressMove(sender.ProgressBar1, 2, 2)
             Return True
         Catch ex As Exception
             Dim datTempEXE As New IO.FileInfo(localFile)
             If datTempEXE.Exists Then datTempEXE.Delete()
             MessageBox.Show(ex.Message, "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             sender.UpdateStatus(sender.lblStatus, "Update Failed!")
-            sender.ProgressMov(sender.ProgressBar1, 2, 2)
+            sender.ProgressMove(sender.ProgressBar1, 2, 2)
             Return False
         End Try
     End Function
