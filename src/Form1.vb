@@ -69,13 +69,13 @@ Public Class Form1
             vProgBar.Value = moveValue : vProgBar.Maximum = maxValue
         End If
     End Sub
-    Friend Delegate Sub UpdateStatus_DL(ByVal vLabel As Label, ByVal vSTatus As String)
-    Friend Sub UpdateStatus(ByVal vLabel As Label, ByVal vSTatus As String)
+    Friend Delegate Sub UpdateStatus_DL(ByVal vLabel As Label, ByVal vStatus As String)
+    Friend Sub UpdateStatus(ByVal vLabel As Label, ByVal vStatus As String)
         If vLabel.InvokeRequired Then
             Dim thrDeleg As New UpdateStatus_DL(AddressOf UpdateStatus)
-            vLabel.Invoke(thrDeleg, New Object() {vLabel, vSTatus})
+            vLabel.Invoke(thrDeleg, New Object() {vLabel, vStatus})
         Else
-            vLabel.Text = "" : vLabel.Text = vSTatus
+            vLabel.Text = "" : vLabel.Text = vStatus
         End If
     End Sub
     Public Function DownloadEXE(ByVal localFile As String, ByVal sender As Form1) As Boolean
