@@ -30,9 +30,8 @@ Public Class Form1
         Dim datUpdtDetails As New IO.FileInfo(appFolder & "\TMP_UPDT")
         If datUpdtDetails.Exists Then
             Dim rStrm As New IO.StreamReader(datUpdtDetails.FullName)
-            Dim strUpdtStr As String = rStrm.ReadToEnd
+            rbNotes.Text = rStrm.ReadToEnd
             rStrm.Close()
-            rbNotes.Text = strUpdtStr
             datUpdtDetails.Delete()
         End If
         thr_Upd = New System.Threading.Thread(AddressOf DownloadUpdatedFile)
